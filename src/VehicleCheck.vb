@@ -605,6 +605,7 @@ FindNoMore:
 
             Dim parkMagicWebReader As New IO.StreamReader(parkMagicaResp.GetResponseStream())
             parkMagicData = parkMagicWebReader.ReadToEnd()
+            parkMagicaResp.Close()
 
             Dim xmlDoc As XmlDocument = New XmlDocument()
             xmlDoc.XmlResolver = Nothing
