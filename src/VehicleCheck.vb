@@ -10,8 +10,8 @@ Imports System.Net
 Imports System.Xml
 
 ''' <summary>
-''' ASMX creates a new instance of this class for each call, so the fields below hold the state of
-''' one request only and are never shared between calls.
+''' ASMX creates a new instance of this class for each call, so the instance fields below hold the
+''' state of one request only and are never shared between calls.
 ''' </summary>
 <System.Web.Services.WebService(Namespace:="http://gticket.welsanex.ie/")> _
 <System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)> _
@@ -49,6 +49,8 @@ Public Class VehicleCheck
     Private logString As String = Nothing
     Private CheckParkMagic As HttpWebRequest
     Private parkMagicData As String = Nothing
+    ' Calls run at the same time and share one log file, so they take turns to write it.
+    Private Shared ReadOnly logFileLock As New Object()
 
     <WebMethod()> _
     Public Function CheckVehicleStatus(ByVal objRequest As CheckVehicleStatusRequest) As CheckVehicleStatusResponse
@@ -472,10 +474,15 @@ Public Class VehicleCheck
 FindNoMore:
         BuildLogString("----------------", False)
         ' Append mode creates the file if it does not exist and keeps earlier entries.
-        tw = New StreamWriter(logFileName, True)
-        tw = TextWriter.Synchronized(tw)
-        tw.WriteLine(logString)
-        tw.Close()
+        SyncLock logFileLock
+            tw = New StreamWriter(logFileName, True)
+            Try
+                tw = TextWriter.Synchronized(tw)
+                tw.WriteLine(logString)
+            Finally
+                tw.Close()
+            End Try
+        End SyncLock
         tw = Nothing
 
         Return objResponse

@@ -69,6 +69,25 @@ Public Class VehicleCheckTests
         Assert.Equal("1.0 : ----------------", lines.Last())
     End Sub
 
+    <Fact>
+    Public Sub ConcurrentCallsAreAllAnswered()
+        Net.ServicePointManager.FindServicePoint(New Uri("http://127.0.0.1:8380/")).ConnectionLimit = 20
+        Dim failures As New Concurrent.ConcurrentBag(Of String)
+        Dim callers = Enumerable.Range(0, 20).Select(Function(caller) New Threading.Thread(
+            Sub()
+                For i = 1 To 10
+                    Try
+                        Check("11D1002")
+                    Catch ex As Net.WebException
+                        failures.Add(ex.Message)
+                    End Try
+                Next
+            End Sub)).ToList()
+        callers.ForEach(Sub(caller) caller.Start())
+        callers.ForEach(Sub(caller) caller.Join())
+        Assert.Empty(failures)
+    End Sub
+
     <Theory>
     <InlineData("11D1001", "M12", "2027-01-05T12:00:00", "true", "0")>
     <InlineData("11D1003", "M12", "2026-12-16T12:00:00", "false", "0")>
