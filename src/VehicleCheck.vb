@@ -521,6 +521,7 @@ FindNoMore:
             objResponse.SummaryInfo = dataReader("SummaryInfo")
             objResponse.DetailedInfo = dataReader("DetailedInfo")
         End If
+        dataReader.Close()
 
         objResponse.IssueTicket = False
         objResponse.ContraventionCode = contraCode
@@ -603,16 +604,16 @@ FindNoMore:
             CheckParkMagic.ContentType = "application/xml"
 
             ' Get a request stream and write the request bytes into the stream.
-            Dim parkMagicwebServiceStream As System.IO.Stream = CheckParkMagic.GetRequestStream()
-            parkMagicwebServiceStream.Write(requestBytes, 0, requestBytes.Length)
-            parkMagicwebServiceStream.Flush()
+            Using parkMagicwebServiceStream As System.IO.Stream = CheckParkMagic.GetRequestStream()
+                parkMagicwebServiceStream.Write(requestBytes, 0, requestBytes.Length)
+                parkMagicwebServiceStream.Flush()
+            End Using
 
             'read the response
-            Dim parkMagicaResp As HttpWebResponse = CType(CheckParkMagic.GetResponse(), HttpWebResponse)
-
-            Dim parkMagicWebReader As New IO.StreamReader(parkMagicaResp.GetResponseStream())
-            parkMagicData = parkMagicWebReader.ReadToEnd()
-            parkMagicaResp.Close()
+            Using parkMagicaResp As HttpWebResponse = CType(CheckParkMagic.GetResponse(), HttpWebResponse),
+                    parkMagicWebReader As New IO.StreamReader(parkMagicaResp.GetResponseStream())
+                parkMagicData = parkMagicWebReader.ReadToEnd()
+            End Using
 
             Dim xmlDoc As XmlDocument = New XmlDocument()
             xmlDoc.XmlResolver = Nothing
