@@ -472,6 +472,14 @@ Public Class VehicleCheck
 
 ' Every path ends here, so the collected log is written once per call, appended as a single block.
 FindNoMore:
+        ' A failure can come before the permit and PVT calls are ended: abort them and free their
+        ' wait handles.
+        If serviceFailure Then
+            CType(AsyncPermitResult, WebClientAsyncResult).Abort()
+            CType(AsyncPVTResult, WebClientAsyncResult).Abort()
+            AsyncPermitResult.AsyncWaitHandle.Close()
+            AsyncPVTResult.AsyncWaitHandle.Close()
+        End If
         BuildLogString("----------------", False)
         ' Append mode creates the file if it does not exist and keeps earlier entries.
         SyncLock logFileLock
