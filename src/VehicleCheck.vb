@@ -502,8 +502,7 @@ FindNoMore:
     ''' is stored as given.
     ''' </summary>
     Private Function AddSqlParameter(ByVal name As String, ByVal dbType As SqlDbType, ByVal value As Object) As SqlParameter
-        Dim parameter As SqlParameter = Nothing
-        parameter = New SqlParameter(name, dbType)
+        Dim parameter As New SqlParameter(name, dbType)
         parameter.Value = value
         Return parameter
     End Function
