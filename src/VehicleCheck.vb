@@ -513,14 +513,14 @@ FindNoMore:
     ''' echoes the handheld's contravention code.
     ''' </summary>
     Private Sub ProcessError(ByVal serviceName As String, Optional ByVal exception As System.Exception = Nothing, Optional ByVal reason As String = Nothing)
-        Dim params0(0) As SqlParameter
+        Dim parameters(0) As SqlParameter
 
-        params0(0) = New SqlParameter("@nvLocale", SqlDbType.NVarChar)
-        params0(0).Value = Me.hhLocale
+        parameters(0) = New SqlParameter("@nvLocale", SqlDbType.NVarChar)
+        parameters(0).Value = Me.hhLocale
 
         ' The message is chosen by the handheld's locale; when no row matches, ActionToTake,
         ' SummaryInfo and DetailedInfo keep their current values.
-        Dim dataReader As SqlDataReader = SqlHelper.ExecuteReader(Me.decisionLibraryConnString, "GTKT_SP_GetFailureMessage", params0)
+        Dim dataReader As SqlDataReader = SqlHelper.ExecuteReader(Me.decisionLibraryConnString, "GTKT_SP_GetFailureMessage", parameters)
 
         If dataReader.HasRows() Then
             dataReader.Read()
