@@ -118,7 +118,7 @@ Public Class VehicleCheck
         ' The locale is fixed here; the handheld's locale is used only to pick the failure message
         ' in ProcessError.
         permitReq.locale = "en"
-        permitReq.operation = ("HHWebService_CheckVehicleStatus")
+        permitReq.operation = "HHWebService_CheckVehicleStatus"
 
         BuildLogString("Invoking the Permit web service asynchronously", writeTimeStamp)
         ' The permit and PVT calls are started before the synchronous lookups so they run
@@ -138,7 +138,7 @@ Public Class VehicleCheck
         pvtReq.vehicleTypeID = -1
         pvtReq.includeClosed = False
         pvtReq.locale = "en"
-        pvtReq.operation = ("HHWebService_CheckVehicleStatus")
+        pvtReq.operation = "HHWebService_CheckVehicleStatus"
 
         BuildLogString("Invoking the PVT web service asynchronously", writeTimeStamp)
         AsyncPVTResult = CheckPVTs.BeginHHgetPVTsByReg(pvtReq, Nothing, Nothing)
