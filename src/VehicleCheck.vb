@@ -636,16 +636,16 @@ FindNoMore:
             ' Only a status of exactly "false" is checked; any other value is taken as data
             ' returned.
             If xNode.InnerText = "false" Then
-                Dim xNode1 As XmlNode = xmlDoc.SelectSingleNode("//root:ParkedUsers/root:status/d2p1:response", nsMgr)
+                Dim xResponseNode As XmlNode = xmlDoc.SelectSingleNode("//root:ParkedUsers/root:status/d2p1:response", nsMgr)
                 ' These two texts are the only ones treated as "not parked". Any other text counts
                 ' as a failure and is returned as the result.
-                If xNode1.InnerText = "No information found. User is not parked in this area." OrElse xNode1.InnerText = "User not found." Then
+                If xResponseNode.InnerText = "No information found. User is not parked in this area." OrElse xResponseNode.InnerText = "User not found." Then
                     BuildLogString("ParkMagic API, no data found for '" & param & "'", writeTimeStamp)
                     Return "NOTFOUND"
                 Else
-                    BuildLogString("ParkMagic API return erorr, " & xNode1.InnerText, writeTimeStamp)
-                    ProcessError("ParkMagic", Nothing, xNode1.InnerText)
-                    Return xNode1.InnerText
+                    BuildLogString("ParkMagic API return erorr, " & xResponseNode.InnerText, writeTimeStamp)
+                    ProcessError("ParkMagic", Nothing, xResponseNode.InnerText)
+                    Return xResponseNode.InnerText
                 End If
             End If
 
